@@ -10,6 +10,7 @@ Public Class Form1
     Private m_Helper As New CWebPageProcessor
     Private m_pi As New CPrinterInfo
     Private m_sOldDefaultPrinterName As String = ""
+    Private m_PrintingDoneTimer As System.Threading.Timer
 
     Public Function OpenWebFile() As Boolean
         Try
@@ -44,6 +45,16 @@ Public Class Form1
         End If
         Return (bResult)
     End Function
+
+    ' WebBrowser.Print prints on the default printer, so the requested printer is made the
+    ' default for the first copy; the timer then calls OnPrintingDone once a copy.
+    Private Sub OnURLIsLoaded(ByVal sender As Object, ByVal e As System.Windows.Forms.WebBrowserDocumentCompletedEventArgs)
+        m_Helper.SpannedMsgToLog(" OnURLIsLoaded() entry point.")
+        m_sOldDefaultPrinterName = m_pi.GetDefaultPrinterName()
+        m_pi.SetDefaultPrinter(m_Helper.m_sPrinterName)
+        m_WebBrowserForPrinting.Print()
+        m_PrintingDoneTimer = New System.Threading.Timer(AddressOf OnPrintingDone, Nothing, 1000, 1000)
+    End Sub
 
     ' Introduces in order not to loos the call back reference
     Private Sub OnPrintingDone(ByVal obj As Object)
