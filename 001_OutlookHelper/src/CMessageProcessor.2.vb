@@ -157,8 +157,8 @@ Partial Class CMessageProcessor
 
         ' Is valid Outlook message
         Try
-            ' Only a COM object is unpacked; anything else leaves the result False.
-            If IsComObject(oMessage) Then
+            ' Only a loaded message is unpacked; otherwise the result stays False.
+            If oMessage IsNot Nothing Then
                 SpannedMsgToLog("ProcessMSGFile(): Document is loaded: '" & sFileProcessingResult & "'.")
 
                 bOperationResult = UnpackMessageFile(oMessage)
@@ -271,9 +271,10 @@ Partial Class CMessageProcessor
                 m_saOutFilesList.Add(s)
                 DownloadMSGFilesResult = True
             End If
-            ' Every item is closed without saving and released, whether or not it was exported.
+            ' Every item is closed without saving and, if a COM object, released, whether or not it
+            ' was exported.
             msg.Close(olDiscard)
-            FinalReleaseComObject(msg)
+            If IsComObject(msg) Then FinalReleaseComObject(msg)
         Next
 
         ReleaseCOMServerObject()
