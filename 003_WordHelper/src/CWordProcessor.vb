@@ -200,7 +200,7 @@ Friend Class CWordProcessor
 
         ' Work with opened word document
         Try
-            If System.Runtime.InteropServices.Marshal.IsComObject(WordDoc) Then
+            If WordDoc IsNot Nothing Then
                 Dim nVersion As Object
                 Dim sFileName As String
                 SpannedMsgToLog("ProcessWordFile(): Document is loaded: '" & sWorkingDocCopy & "'.")
