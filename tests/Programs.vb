@@ -12,9 +12,8 @@ Module Programs
         Dim sExe As String = Path.Combine(TestBin.Parent.Parent.Parent.Parent.FullName, sPart, "src", "bin",
                                           TestBin.Parent.Name, "net48", sProgram & ".exe")
         Dim sLine As String = String.Join(" ", sArgs.Select(Function(s) """" & s & """"))
-        ' WBHelper is a Windows Forms program and needs a display.
-        Dim Info As New ProcessStartInfo(If(sProgram = "WBHelper", "xvfb-run", "mono"),
-                                         If(sProgram = "WBHelper", "-a mono ", "") & """" & sExe & """ " & sLine)
+        ' WBHelper is a Windows Forms program: it uses the display of the whole run (README).
+        Dim Info As New ProcessStartInfo("mono", """" & sExe & """ " & sLine)
         Info.UseShellExecute = False
         If sEnvName IsNot Nothing Then Info.EnvironmentVariables(sEnvName) = sEnvValue
         Using P As Process = Process.Start(Info)
