@@ -94,12 +94,12 @@ Public Class Document
     End Function
 
     ' Pages 1-based, From to To, those past the document left out.
-    Private Function PagesText(ByVal nFrom As Integer, ByVal nTo As Integer) As String
+    Private Function PagesOf(ByVal nFrom As Integer, ByVal nTo As Integer) As List(Of String)
         Dim Pages As New List(Of String)
         For n As Integer = Math.Max(1, nFrom) To Math.Min(nTo, m_sPages.Length)
             Pages.Add(m_sPages(n - 1))
         Next
-        Return String.Join(ControlChars.FormFeed, Pages)
+        Return Pages
     End Function
 
     ' Range 0 prints the whole document, 4 the pages of the Pages text, such as "1-3,7-10".
@@ -112,19 +112,18 @@ Public Class Document
             Optional ActivePrinterMacGX As Object = Nothing, Optional ManualDuplexPrint As Object = Nothing,
             Optional PrintZoomColumn As Object = Nothing, Optional PrintZoomRow As Object = Nothing,
             Optional PrintZoomPaperWidth As Object = Nothing, Optional PrintZoomPaperHeight As Object = Nothing)
-        Dim Chosen As New List(Of String)
+        Dim sPages As New List(Of String)
         If CInt(Range) = 0 Then
-            Chosen.Add(PagesText(1, m_sPages.Length))
+            sPages.AddRange(m_sPages)
         ElseIf CInt(Range) = 4 Then
             For Each sItem As String In CStr(Pages).Split(","c)
                 Dim sBounds() As String = sItem.Split("-"c)
-                Chosen.Add(PagesText(CInt(sBounds(0)), CInt(sBounds(sBounds.Length - 1))))
+                sPages.AddRange(PagesOf(CInt(sBounds(0)), CInt(sBounds(sBounds.Length - 1))))
             Next
         Else
             Throw New ArgumentException("Unsupported print range " & CStr(Range) & ".")
         End If
 
-        Dim sPages() As String = String.Join(ControlChars.FormFeed, Chosen).Split(ControlChars.FormFeed)
         Dim Job As New List(Of String)
         If CBool(Collate) Then
             For c As Integer = 1 To CInt(Copies)
@@ -164,6 +163,6 @@ Public Class Document
         Else
             Throw New ArgumentException("The value is out of range: ExportFormat " & ExportFormat & ".")
         End If
-        File.WriteAllText(OutputFileName, sFormat & vbLf & PagesText(CInt(From), CInt([To])))
+        File.WriteAllText(OutputFileName, sFormat & vbLf & String.Join(ControlChars.FormFeed, PagesOf(CInt(From), CInt([To]))))
     End Sub
 End Class
