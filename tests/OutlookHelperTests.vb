@@ -56,6 +56,15 @@ Public Class OutlookHelperTests
     End Sub
 
     <Fact>
+    Public Sub UnpackMessageFileWithoutExtension()
+        Dim sDir As String = NewFolder(), sOut As String = Path.Combine(sDir, "out"), sLog As String = Path.Combine(sDir, "log.txt")
+        Dim sMessage As String = WriteMessage(sDir, "mail", "Hello", Nothing)
+
+        Assert.Equal(0, Run(Part, Program, {"unpack", sMessage, sOut, "0", sLog}))
+        Assert.Equal({"FilesCount=1", "f1=""" & Path.Combine(sOut, "mail.doc") & """"}, DataBlock(sLog))
+    End Sub
+
+    <Fact>
     Public Sub UnpackMissingMessageFails()
         Dim sDir As String = NewFolder(), sLog As String = Path.Combine(sDir, "log.txt")
 
@@ -84,13 +93,17 @@ Public Class OutlookHelperTests
         Assert.Equal({"FilesCount=1", "f1=""" & Path.Combine(sUnread, "New news.msg") & """"}, DataBlock(sLog))
     End Sub
 
-    <Fact>
-    Public Sub DownloadUnreadFromReadInboxFails()
+    ' Unread only from a read inbox; a whole inbox into a folder that does not exist.
+    <Theory>
+    <InlineData("", "1")>
+    <InlineData("none", "0")>
+    Public Sub DownloadWithNothingSavedFailsAndQuitsOutlook(ByVal sOutFolder As String, ByVal sUnreadOnly As String)
         Dim sDir As String = NewFolder(), sInbox As String = Path.Combine(sDir, "inbox"), sLog As String = Path.Combine(sDir, "log.txt")
         Directory.CreateDirectory(sInbox)
         WriteMessage(sInbox, "1.eml", "Old news", "RO")
 
-        Assert.Equal(1, Run(Part, Program, {"download", sDir, "1", sLog}, "OUTLOOK_STUB_INBOX", sInbox))
+        Assert.Equal(1, Run(Part, Program, {"download", Path.Combine(sDir, sOutFolder), sUnreadOnly, sLog}, "OUTLOOK_STUB_INBOX", sInbox))
+        Assert.Contains("OutlookQuit() function succeed.", File.ReadAllText(sLog))
         Assert.Contains("CloseHelperApp( 'FAIL!' )", File.ReadAllText(sLog))
     End Sub
 End Class

@@ -7,9 +7,9 @@ Class CFileTools
     'public function to extract file extension
 
     Function GetFileExt(ByRef sSrcPath As String) As String
-        ' The result keeps the dot, so "a.b.txt" gives ".txt"; with no dot LastIndexOf returns -1
-        ' and Substring throws.
-        Return sSrcPath.Substring(sSrcPath.LastIndexOf(".")) ' return string contains substring after last "." in sSrcPath
+        ' The result keeps the dot, so "a.b.txt" gives ".txt"; a file name with no dot gives "", even
+        ' where a folder name has one.
+        Return System.IO.Path.GetExtension(sSrcPath) ' return string contains substring after last "." in the file name
     End Function
 
 
@@ -18,8 +18,9 @@ Class CFileTools
     Function GetFileName(ByRef sSrcPath As String) As String
         Dim fi As FileInfo = New FileInfo(sSrcPath)
         Dim sFullName As String = fi.Name
-        ' Only the text after the last dot is cut, so "report.v2.doc" gives "report.v2".
-        Return sFullName.Substring(0, sFullName.LastIndexOf(".")) ' return string contains substring before last "." in sFullName
+        ' Only the text after the last dot is cut, so "report.v2.doc" gives "report.v2"; a name with
+        ' no dot is returned whole.
+        Return System.IO.Path.GetFileNameWithoutExtension(sFullName) ' return string contains substring before last "." in sFullName
     End Function
 
 
@@ -82,10 +83,10 @@ Class CFileTools
             CalculatedEncoding = System.Text.Encoding.UTF8
         ElseIf BOMBytes(0) = &HFE And BOMBytes(1) = &HFF Then                                   ' UTF-16
             CalculatedEncoding = System.Text.Encoding.BigEndianUnicode
-        ElseIf BOMBytes(0) = &HFF And BOMBytes(1) = &HFE Then                                   'UCS-2LE, UCS-4LE, and UTF-16LE   
-            CalculatedEncoding = System.Text.Encoding.Unicode
-        ElseIf BOMBytes(0) = &HFF And BOMBytes(1) = &HFE And BOMBytes(2) = &H0 And BOMBytes(3) = &H0 Then 'UTF-32LE
+        ElseIf BOMBytes(0) = &HFF And BOMBytes(1) = &HFE And BOMBytes(2) = &H0 And BOMBytes(3) = &H0 Then 'UCS-4LE and UTF-32LE
             CalculatedEncoding = System.Text.Encoding.UTF32
+        ElseIf BOMBytes(0) = &HFF And BOMBytes(1) = &HFE Then                                   'UCS-2LE and UTF-16LE
+            CalculatedEncoding = System.Text.Encoding.Unicode
         ElseIf BOMBytes(0) = &H0 And BOMBytes(1) = &H0 And BOMBytes(2) = &HFE And BOMBytes(3) = &HFF Then ' UTF-32BE
             CalculatedEncoding = System.Text.Encoding.GetEncoding(12001)
         Else

@@ -245,37 +245,44 @@ Partial Class CMessageProcessor
             Return False
         End Try
 
-        Dim oInbox As Object
-        oInbox = oOutlook.Session.GetDefaultFolder(olFolderInbox)
+        ' A failure while reading the inbox or saving a message ends the download as failed, and
+        ' the application instance is still released.
+        Try
+            Dim oInbox As Object
+            oInbox = oOutlook.Session.GetDefaultFolder(olFolderInbox)
 
-        Dim s As String
-        Dim sSubject As String
-        For Each msg As Object In oInbox.Items
-            sSubject = If(CStr(msg.Subject), "")
-            For Each ch As Char In Path.GetInvalidFileNameChars()
-                sSubject = sSubject.Replace(ch, "_"c)
-            Next
-            s = CreateUnicueFileName(Path.Combine(m_sOutFolder, sSubject + ".msg"))
-            If (m_bUnreadOnly) Then
-                If msg.UnRead() Then
+            Dim s As String
+            Dim sSubject As String
+            For Each msg As Object In oInbox.Items
+                sSubject = If(CStr(msg.Subject), "")
+                For Each ch As Char In Path.GetInvalidFileNameChars()
+                    sSubject = sSubject.Replace(ch, "_"c)
+                Next
+                s = CreateUnicueFileName(Path.Combine(m_sOutFolder, sSubject + ".msg"))
+                If (m_bUnreadOnly) Then
+                    If msg.UnRead() Then
+                        SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & s & "'")
+                        msg.SaveAs(s, olMSG)
+                        SpannedMsgToLog("DownloadMSGFiles(): File '" & s & "' is created.")
+                        m_saOutFilesList.Add(s)
+                        DownloadMSGFilesResult = True
+                    End If
+                Else
                     SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & s & "'")
                     msg.SaveAs(s, olMSG)
                     SpannedMsgToLog("DownloadMSGFiles(): File '" & s & "' is created.")
                     m_saOutFilesList.Add(s)
                     DownloadMSGFilesResult = True
                 End If
-            Else
-                SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & s & "'")
-                msg.SaveAs(s, olMSG)
-                SpannedMsgToLog("DownloadMSGFiles(): File '" & s & "' is created.")
-                m_saOutFilesList.Add(s)
-                DownloadMSGFilesResult = True
-            End If
-            ' Every item is closed without saving and, if a COM object, released, whether or not it
-            ' was exported.
-            msg.Close(olDiscard)
-            If IsComObject(msg) Then FinalReleaseComObject(msg)
-        Next
+                ' Every item is closed without saving and, if a COM object, released, whether or not it
+                ' was exported.
+                msg.Close(olDiscard)
+                If IsComObject(msg) Then FinalReleaseComObject(msg)
+            Next
+        Catch ex As Exception
+            SpannedMsgToLog("DownloadMSGFiles(): inbox download failed! Exception message: '" & ex.Message & "'.")
+            DownloadMSGFilesResult = False
+        End Try
 
         ReleaseCOMServerObject()
 

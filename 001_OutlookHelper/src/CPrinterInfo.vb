@@ -48,7 +48,7 @@ Class CPrinterInfo
                                                                                   ByRef phPrinter As IntPtr, _
                                                                                   ByVal pDefault As IntPtr) As Boolean
 
-    Private Declare Function ClosePrinter Lib "winspool.drv" Alias "ClosePrinter" (ByVal hPrinter As Int32) As Boolean
+    Private Declare Function ClosePrinter Lib "winspool.drv" Alias "ClosePrinter" (ByVal hPrinter As IntPtr) As Boolean
 
     Declare Function winspool_SetDefaultPrinter Lib "winspool.drv" Alias "SetDefaultPrinterA" _
     (ByVal pszPrinter As String) As Boolean
@@ -57,7 +57,7 @@ Class CPrinterInfo
     Private Function GetPrinterInfo(ByRef sPrinterName As String) As PRINTER_INFO_2
         Dim cByteNeeded As Int32
         Dim nReturnFlag As Int32
-        Dim hPrinter As Int32
+        Dim hPrinter As IntPtr
         Dim pAddr As IntPtr
         Dim Info As PRINTER_INFO_2 = New PRINTER_INFO_2()
 
@@ -75,7 +75,11 @@ Class CPrinterInfo
         pAddr = Marshal.AllocHGlobal(cByteNeeded)
         nReturnFlag = GetPrinter(hPrinter, 2, pAddr, cByteNeeded, cByteNeeded)
         If nReturnFlag = 0 Then
-            Throw New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error())
+            ' The error is read before the buffer and the handle are given back.
+            Dim nError As Int32 = Marshal.GetLastWin32Error()
+            Marshal.FreeHGlobal(pAddr)
+            ClosePrinter(hPrinter)
+            Throw New System.ComponentModel.Win32Exception(nError)
         End If
 
         ' PtrToStructure copies the strings into managed strings, so freeing the buffer afterwards
