@@ -72,6 +72,16 @@ Public Class WordHelperTests
     End Sub
 
     <Fact>
+    Public Sub PrintRangeFromFirstPageUncollated()
+        Dim sDir As String = NewFolder(), sLog As String = Path.Combine(sDir, "log.txt")
+
+        Assert.Equal(0, Run(Part, Program, {"print", WriteDocument(sDir), "Office", "2", "0", "-3", sLog}, "WORD_STUB_PRINTER_DIR", sDir))
+
+        Assert.Equal(Pages(1, 1, 2, 2, 3, 3), File.ReadAllText(Path.Combine(sDir, "Office.txt")))
+        Assert.Equal({"PageCount=6"}, DataBlock(sLog))
+    End Sub
+
+    <Fact>
     Public Sub PrintOnUnknownPrinterFails()
         Dim sDir As String = NewFolder(), sLog As String = Path.Combine(sDir, "log.txt")
 

@@ -206,8 +206,12 @@ Friend Class CWordProcessor
                 SpannedMsgToLog("ProcessWordFile(): Document is loaded: '" & sWorkingDocCopy & "'.")
 
                 ' Repeats until activation succeeds, pausing 2 seconds between attempts and
-                ' reading the application's Version each time. There is no attempt limit.
+                ' reading the application's Version each time. After 10 failed attempts the job
+                ' fails, and the document is closed and Word released below.
+                Dim nAttempts As Integer = 0
                 While Not ActivateDOC(WordDoc)
+                    nAttempts += 1
+                    If nAttempts = 10 Then Exit Try
                     nVersion = WordApp.Version
                     Threading.Thread.Sleep(2000)
                 End While
@@ -317,7 +321,7 @@ Friend Class CWordProcessor
 
                 For nSequence As Integer = 0 To nPagesQTY - 1
                     ' Range processing
-                    nRangeCount = Maximum(0, m_PagesRange.GeItem(nSequence).nFirst)
+                    nRangeCount = Maximum(1, m_PagesRange.GeItem(nSequence).nFirst)
                     nRangeEnd = m_PagesRange.GeItem(nSequence).nLast
 
                     ' A range starting past the last page stops the loop. Ranges before it are
@@ -340,9 +344,9 @@ Friend Class CWordProcessor
                         strPages += CStr(nRangeCount) & "-" & CStr(nRangeEnd)
                     End If
 
-                    ' Once any range covers page 0 through the last page, the range type stays
+                    ' Once any range covers page 1 through the last page, the range type stays
                     ' wdPrintAllDocument for the call, though strPages is still passed.
-                    If nRangeCount = 0 And nRangeEnd = nSlidesCountAvailable Then nRange = wdPrintAllDocument
+                    If nRangeCount = 1 And nRangeEnd = nSlidesCountAvailable Then nRange = wdPrintAllDocument
                     ' Counts pages times copies. Range 2-5 with 3 copies adds 12.
                     m_ProcessedPagesCounter += (nRangeEnd - nRangeCount + 1) * m_nCopiesToPrint
                 Next nSequence
