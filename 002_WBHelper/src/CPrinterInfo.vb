@@ -14,7 +14,7 @@ Friend Class CPrinterInfo
     Declare Function winspool_SetDefaultPrinter Lib "winspool.drv" Alias "SetDefaultPrinterA" (ByRef pszPrinter As String) As Boolean
 
     Private Declare Function OpenPrinter Lib "winspool.drv" Alias "OpenPrinterA" (ByVal pPrinterName As String, ByRef phPrinter As IntPtr, ByVal pDefault As IntPtr) As Boolean
-    Private Declare Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As Integer) As Boolean
+    Private Declare Function ClosePrinter Lib "winspool.drv" (ByVal hPrinter As IntPtr) As Boolean
 
     ' Create the struct for the API call
     <StructLayout(LayoutKind.Sequential)> _
@@ -66,14 +66,14 @@ Friend Class CPrinterInfo
         Dim PrinterInfo2 As New PRINTER_INFO_2
         Dim TempString As String
         Dim BytesNeeded As Int32
-        Dim PrinterHandle As Int32
+        Dim PrinterHandle As IntPtr
         Dim ReturnValue As Int32
         Dim BufferPointer As IntPtr
 
         TempString = sPrinterName
 
         BytesNeeded = 0
-        PrinterHandle = 0
+        PrinterHandle = IntPtr.Zero
         ReturnValue = OpenPrinter(TempString, PrinterHandle, IntPtr.Zero)
         If ReturnValue = 0 Then
             Throw New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error())
@@ -85,7 +85,11 @@ Friend Class CPrinterInfo
         BufferPointer = Marshal.AllocHGlobal(BytesNeeded)
         ReturnValue = GetPrinter(PrinterHandle, 2, BufferPointer, BytesNeeded, BytesNeeded)
         If ReturnValue = 0 Then
-            Throw New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error())
+            ' The error is read before the buffer and the handle are given back.
+            Dim Win32Error As Int32 = Marshal.GetLastWin32Error()
+            Marshal.FreeHGlobal(BufferPointer)
+            ClosePrinter(PrinterHandle)
+            Throw New System.ComponentModel.Win32Exception(Win32Error)
         Else
             ' The string fields point into BufferPointer; PtrToStructure copies them into
             ' managed strings, so the buffer can be freed afterwards.
