@@ -14,7 +14,7 @@ Class CCommon
     ''' When True, GetCOMServerObject always starts a new server instead of attaching to a running
     ''' one.
     ''' </summary>
-    Public m_bOlwaysCreateNewCOMServerInstance = True
+    Public m_bAlwaysCreateNewCOMServerInstance = True
 
 
     Public Const msoFalse As Integer = 0
@@ -112,7 +112,7 @@ Class CCommon
 
         ' The quit callback is stored so that ReleaseCOMServerObject can close the server later.
         m_COMServerQuitFuncRef = QFunc
-        If m_bOlwaysCreateNewCOMServerInstance Then
+        If m_bAlwaysCreateNewCOMServerInstance Then
             m_SrvObject = CreateObject(sCOMServerName)
             m_iCOMServerCreationStatus = iCOMServerCreationStatus.nCreateObject
             SpannedMsgToLog("GetComServerObject(): Instance is created: '" & sCOMServerName & "'.")

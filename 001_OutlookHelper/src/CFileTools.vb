@@ -26,7 +26,7 @@ Class CFileTools
 
     'public function to create unique file name
 
-    Function CreateUnicueFileName(ByRef sSrcPath As String) As String
+    Function CreateUniqueFileName(ByRef sSrcPath As String) As String
         Dim i As Int32
         Dim sExt As String = GetFileExt(sSrcPath)
         Dim sName As String = sSrcPath.Substring(0, sSrcPath.Length - sExt.Length)
@@ -168,7 +168,7 @@ Class CFileTools
         If Not CreateFolder(sSubPath) Then Return ""
 
         fi = New FileInfo(sFile)
-        sRc = CreateUnicueFileName(System.IO.Path.Combine(sSubPath, fi.Name))
+        sRc = CreateUniqueFileName(System.IO.Path.Combine(sSubPath, fi.Name))
         If CopyFile(sFile, sRc) Then Return sRc
 
         Return ""

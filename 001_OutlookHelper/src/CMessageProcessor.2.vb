@@ -126,7 +126,7 @@ Partial Class CMessageProcessor
 
         ' open application instance
         Try
-            m_bOlwaysCreateNewCOMServerInstance = False
+            m_bAlwaysCreateNewCOMServerInstance = False
             oOutlook = GetCOMServerObject(sOutlookServerName, AddressOf OutlookQuit)
         Catch ex As Exception
             SpannedMsgToLog("ProcessMSGFile(): 'Outlook.Application' instance creation failed! Exception message: '" & ex.Message & "'.")
@@ -196,7 +196,7 @@ Partial Class CMessageProcessor
         End If
         Dim msgFile As String
         Try
-            msgFile = CreateUnicueFileName(Path.Combine(m_sOutFolder, GetFileName(m_sMSGFile) + ".doc"))
+            msgFile = CreateUniqueFileName(Path.Combine(m_sOutFolder, GetFileName(m_sMSGFile) + ".doc"))
             MailItem.SaveAs(msgFile, olDoc)
             m_saOutFilesList.Add(msgFile)
             If (m_bSplitAttachment) Then
@@ -210,7 +210,7 @@ Partial Class CMessageProcessor
                     For Each ch As Char In Path.GetInvalidFileNameChars()
                         sAttachmentName = sAttachmentName.Replace(ch, "_"c)
                     Next
-                    oRes = CreateUnicueFileName(Path.Combine(m_sOutFolder, sAttachmentName))
+                    oRes = CreateUniqueFileName(Path.Combine(m_sOutFolder, sAttachmentName))
                     SpannedMsgToLog("UnpackMessageFile(): Attempt to save attached document as: '" & oRes & "'.")
                     Attachment.SaveAsFile(oRes)
                     m_saOutFilesList.Add(oRes)
@@ -238,7 +238,7 @@ Partial Class CMessageProcessor
         ' open application instance
         Dim oOutlook As Object
         Try
-            m_bOlwaysCreateNewCOMServerInstance = False
+            m_bAlwaysCreateNewCOMServerInstance = False
             oOutlook = GetCOMServerObject(sOutlookServerName, AddressOf OutlookQuit)
         Catch ex As Exception
             SpannedMsgToLog("DownloadMSGFiles(): 'Outlook.Application' instance creation failed! Exception message: '" & ex.Message & "'.")
@@ -258,7 +258,7 @@ Partial Class CMessageProcessor
                 For Each ch As Char In Path.GetInvalidFileNameChars()
                     sSubject = sSubject.Replace(ch, "_"c)
                 Next
-                s = CreateUnicueFileName(Path.Combine(m_sOutFolder, sSubject + ".msg"))
+                s = CreateUniqueFileName(Path.Combine(m_sOutFolder, sSubject + ".msg"))
                 If (m_bUnreadOnly) Then
                     If msg.UnRead() Then
                         SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & s & "'")

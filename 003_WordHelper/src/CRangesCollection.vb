@@ -37,7 +37,7 @@ Friend Class CRangesCollection
         Return m_Ranges.Count
     End Function
 
-    Public Function GeItem(ByVal index As Integer) As CRange
+    Public Function GetItem(ByVal index As Integer) As CRange
         Return m_Ranges(index)
     End Function
 End Class

@@ -22,7 +22,7 @@ Friend Class CWordProcessor
     Public m_bCollatePrintedCopies As Boolean
     Public m_sOutputFMT As String
     Public m_sOutputFilePath As String
-    Public m_bOwervriteExistingFile As Boolean = False
+    Public m_bOverwriteExistingFile As Boolean = False
 
     Public m_sDocFile As String
     Public m_PagesRange As New CRangesCollection
@@ -80,7 +80,7 @@ Friend Class CWordProcessor
                 m_sOutputFMT = CmdLine.GetValue(3).ToLower
                 m_PagesRange.Add(CType(CmdLine.GetValue(4), String))
                 m_sOutputFilePath = CType(CmdLine.GetValue(5), String)
-                m_bOwervriteExistingFile = Convert.ToBoolean(Convert.ToInt32(CmdLine.GetValue(6)))
+                m_bOverwriteExistingFile = Convert.ToBoolean(Convert.ToInt32(CmdLine.GetValue(6)))
                 SetLogFilePath(CmdLine.GetValue(7).ToString.ToLower)
                 WordHelperLoadCMD = True
             End If
@@ -217,7 +217,7 @@ Friend Class CWordProcessor
                 End While
 
                 ' Save atempt sending file to output directory
-                sFileName = CreateUnicueFileName(sWorkingDocCopy)
+                sFileName = CreateUniqueFileName(sWorkingDocCopy)
                 ' Word re-saves the document under a unique name and closes it, then saves it back
                 ' over the working copy's path. The working copy must be closed before it is
                 ' removed, and the reopened file must be closed before the intermediate copy is
@@ -321,8 +321,8 @@ Friend Class CWordProcessor
 
                 For nSequence As Integer = 0 To nPagesQTY - 1
                     ' Range processing
-                    nRangeCount = Maximum(1, m_PagesRange.GeItem(nSequence).nFirst)
-                    nRangeEnd = m_PagesRange.GeItem(nSequence).nLast
+                    nRangeCount = Maximum(1, m_PagesRange.GetItem(nSequence).nFirst)
+                    nRangeEnd = m_PagesRange.GetItem(nSequence).nLast
 
                     ' A range starting past the last page stops the loop. Ranges before it are
                     ' still printed.
@@ -385,8 +385,8 @@ Friend Class CWordProcessor
                 Dim nSlidesAvailable As Integer = WordDoc.ComputeStatistics(wdStatisticPages)
                 For i = 0 To (nPages - 1)
                     ' range processing
-                    nFirstPage = Maximum(1, m_PagesRange.GeItem(i).nFirst)
-                    nLastPage = m_PagesRange.GeItem(i).nLast
+                    nFirstPage = Maximum(1, m_PagesRange.GetItem(i).nFirst)
+                    nLastPage = m_PagesRange.GetItem(i).nLast
 
                     If nFirstPage > nSlidesAvailable Then
                         SpannedMsgToLog(" ConvertWordFile(): Slides range '" & nFirstPage & "-" & nLastPage & "' is out of the document!")
@@ -441,8 +441,8 @@ Friend Class CWordProcessor
 
         ' Without overwrite, each range gets its own unique file name. With overwrite, every range
         ' writes the same path and the last one exported remains.
-        If m_bOwervriteExistingFile = False Then
-            sExportedFilePath = CreateUnicueFileName(sExportedFilePath)
+        If m_bOverwriteExistingFile = False Then
+            sExportedFilePath = CreateUniqueFileName(sExportedFilePath)
         End If
 
         Try
