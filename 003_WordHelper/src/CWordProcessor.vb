@@ -308,47 +308,47 @@ Friend Class CWordProcessor
 
         Try
             Dim strPages As String = ""
-            Dim nPagesQTY As Integer
-            Dim nRangeCount As Integer
+            Dim nRangesQTY As Integer
+            Dim nRangeStart As Integer
             Dim nRangeEnd As Integer
 
-            nPagesQTY = m_PagesRange.GetItemsQuantity
-            If nPagesQTY > 0 Then
+            nRangesQTY = m_PagesRange.GetItemsQuantity
+            If nRangesQTY > 0 Then
 
                 ' Get number of available pages
-                Dim nSlidesCountAvailable As Integer = WordDoc.ComputeStatistics(wdStatisticPages)
+                Dim nPagesAvailable As Integer = WordDoc.ComputeStatistics(wdStatisticPages)
                 Dim nRange As Integer = wdPrintRangeOfPages
 
-                For nSequence As Integer = 0 To nPagesQTY - 1
+                For nSequence As Integer = 0 To nRangesQTY - 1
                     ' Range processing
-                    nRangeCount = Maximum(1, m_PagesRange.GetItem(nSequence).nFirst)
+                    nRangeStart = Maximum(1, m_PagesRange.GetItem(nSequence).nFirst)
                     nRangeEnd = m_PagesRange.GetItem(nSequence).nLast
 
                     ' A range starting past the last page stops the loop. Ranges before it are
                     ' still printed.
-                    If nRangeCount > nSlidesCountAvailable Then
-                        SpannedMsgToLog(" PrintWordFile(): Pages range '" & nRangeCount & "-" & nRangeEnd & "' is out of the document!")
+                    If nRangeStart > nPagesAvailable Then
+                        SpannedMsgToLog(" PrintWordFile(): Pages range '" & nRangeStart & "-" & nRangeEnd & "' is out of the document!")
                         Exit For
                     End If
 
                     ' A negative end means "to the last page". With 10 pages, ranges (1,3) and
                     ' (7,-1) build "1-3,7-10".
-                    If nRangeEnd < 0 Or nRangeEnd > nSlidesCountAvailable Then
-                        nRangeEnd = nSlidesCountAvailable
+                    If nRangeEnd < 0 Or nRangeEnd > nPagesAvailable Then
+                        nRangeEnd = nPagesAvailable
                     End If
 
                     If strPages.Length <> 0 Then strPages += ","
-                    If nRangeCount = nRangeEnd Then
-                        strPages += CStr(nRangeCount)
+                    If nRangeStart = nRangeEnd Then
+                        strPages += CStr(nRangeStart)
                     Else
-                        strPages += CStr(nRangeCount) & "-" & CStr(nRangeEnd)
+                        strPages += CStr(nRangeStart) & "-" & CStr(nRangeEnd)
                     End If
 
                     ' Once any range covers page 1 through the last page, the range type stays
                     ' wdPrintAllDocument for the call, though strPages is still passed.
-                    If nRangeCount = 1 And nRangeEnd = nSlidesCountAvailable Then nRange = wdPrintAllDocument
+                    If nRangeStart = 1 And nRangeEnd = nPagesAvailable Then nRange = wdPrintAllDocument
                     ' Counts pages times copies. Range 2-5 with 3 copies adds 12.
-                    m_ProcessedPagesCounter += (nRangeEnd - nRangeCount + 1) * m_nCopiesToPrint
+                    m_ProcessedPagesCounter += (nRangeEnd - nRangeStart + 1) * m_nCopiesToPrint
                 Next nSequence
 
                 SpannedMsgToLog(" PrintWordFile(): try call PrintOut( False, , " & nRange & ", , , , , " & m_nCopiesToPrint & ", '" & strPages & "', , , " & m_bCollatePrintedCopies & ", , , 1, 1, " & twipsPaperWidth & ", " & twipsPaperHeight & " )")
@@ -369,7 +369,7 @@ Friend Class CWordProcessor
     End Function ' PrintWordFile
 
     Private Function ConvertWordFile(ByRef WordDoc As Object) As Boolean
-        Dim i As Integer, nFirstPage As Integer, nLastPage As Integer, nPages As Integer
+        Dim i As Integer, nFirstPage As Integer, nLastPage As Integer, nRanges As Integer
 
         ConvertWordFile = False
 
@@ -378,23 +378,23 @@ Friend Class CWordProcessor
             ' Setting up a range of pages
             ' ###########################
 
-            nPages = m_PagesRange.GetItemsQuantity
-            If nPages > 0 Then
+            nRanges = m_PagesRange.GetItemsQuantity
+            If nRanges > 0 Then
 
                 ' Get number of pages
-                Dim nSlidesAvailable As Integer = WordDoc.ComputeStatistics(wdStatisticPages)
-                For i = 0 To (nPages - 1)
+                Dim nPagesAvailable As Integer = WordDoc.ComputeStatistics(wdStatisticPages)
+                For i = 0 To (nRanges - 1)
                     ' range processing
                     nFirstPage = Maximum(1, m_PagesRange.GetItem(i).nFirst)
                     nLastPage = m_PagesRange.GetItem(i).nLast
 
-                    If nFirstPage > nSlidesAvailable Then
+                    If nFirstPage > nPagesAvailable Then
                         SpannedMsgToLog(" ConvertWordFile(): Slides range '" & nFirstPage & "-" & nLastPage & "' is out of the document!")
                         ' Exit Try skips all remaining ranges, but ranges already exported keep
                         ' ConvertWordFile True.
                         Exit Try
                     End If
-                    If nLastPage < 0 Or nLastPage > nSlidesAvailable Then nLastPage = nSlidesAvailable
+                    If nLastPage < 0 Or nLastPage > nPagesAvailable Then nLastPage = nPagesAvailable
 
                     SpannedMsgToLog(" ConvertWordFile(): try call ExportWordFile()")
                     ' The function returns True if at least one range was exported.
@@ -421,7 +421,7 @@ Friend Class CWordProcessor
 
     Private Function ExportWordFile(ByRef WordDoc As Object, ByVal nStart As Integer, ByVal nEnd As Integer) As Boolean
         Dim nOutputDocFMT As Integer
-        Dim bOptimiseForMinSize As Boolean = False
+        Dim bUseISO19005_1 As Boolean = False
         Dim bExportResult As Boolean = False
 
         ExportWordFile = False
@@ -434,7 +434,7 @@ Friend Class CWordProcessor
             nOutputDocFMT = wdExportFormatPDF
             ' The last ExportAsFixedFormat argument is UseISO19005_1, so True yields a PDF/A-1
             ' file.
-            bOptimiseForMinSize = True
+            bUseISO19005_1 = True
         ElseIf m_sOutputFMT = "xps" Then
             nOutputDocFMT = wdExportFormatXPS
         End If
@@ -446,9 +446,9 @@ Friend Class CWordProcessor
         End If
 
         Try
-            SpannedMsgToLog(" ExportWordFile(): try call ExportAsFixedFormat('" & sExportedFilePath & "', " & nOutputDocFMT & ", False ," & wdExportOptimizeForPrint & ", " & wdExportFromTo & ", " & nStart & ", " & nEnd & ", " & wdExportDocumentWithMarkup & ", True, True, " & wdExportCreateWordBookmarks & ", True, True, " & bOptimiseForMinSize & ")")
+            SpannedMsgToLog(" ExportWordFile(): try call ExportAsFixedFormat('" & sExportedFilePath & "', " & nOutputDocFMT & ", False ," & wdExportOptimizeForPrint & ", " & wdExportFromTo & ", " & nStart & ", " & nEnd & ", " & wdExportDocumentWithMarkup & ", True, True, " & wdExportCreateWordBookmarks & ", True, True, " & bUseISO19005_1 & ")")
             ' wdExportFromTo makes Word export only pages nStart to nEnd.
-            WordDoc.ExportAsFixedFormat(sExportedFilePath, nOutputDocFMT, False, wdExportOptimizeForPrint, wdExportFromTo, nStart, nEnd, wdExportDocumentContent, True, True, wdExportCreateWordBookmarks, True, True, bOptimiseForMinSize)
+            WordDoc.ExportAsFixedFormat(sExportedFilePath, nOutputDocFMT, False, wdExportOptimizeForPrint, wdExportFromTo, nStart, nEnd, wdExportDocumentContent, True, True, wdExportCreateWordBookmarks, True, True, bUseISO19005_1)
             bExportResult = True
         Catch x As Exception
             SpannedMsgToLog("  ExportWordFile(): Document export attempt failed!' Exception message = '" & x.Message & "'.")
