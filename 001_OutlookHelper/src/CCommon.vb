@@ -63,11 +63,11 @@ Class CCommon
             SpannedMsgToLog("CloseHelperApp( 'success' )")
             SpannedMsgToLog("------------------------------")
             ' ExitProcess ends the process at once, so no code after this call runs.
-            ExitProcess(0)
+            ExitProcess(iRetcode.irc_Ok)
         Else
             SpannedMsgToLog("CloseHelperApp( 'FAIL!' )")
             SpannedMsgToLog("------------------------------")
-            ExitProcess(1)
+            ExitProcess(iRetcode.irc_Error)
         End If
     End Sub
 

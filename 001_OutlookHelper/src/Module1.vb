@@ -23,11 +23,11 @@ Module Module1
                     MSGProcessor.SpannedMsgToLog("CloseHelperApp( 'success' )")
                     MSGProcessor.SpannedMsgToLog("------------------------------")
                     ' Exit code 0 reports success and 1 reports that the action failed.
-                    CCommon.ExitProcess(0)
+                    CCommon.ExitProcess(CCommon.iRetcode.irc_Ok)
                 Else
                     MSGProcessor.SpannedMsgToLog("CloseHelperApp( 'FAIL!' )")
                     MSGProcessor.SpannedMsgToLog("------------------------------")
-                    CCommon.ExitProcess(1)
+                    CCommon.ExitProcess(CCommon.iRetcode.irc_Error)
                 End If
 
             ElseIf (MSGProcessor.m_sHelperAction = "download") Then
@@ -47,11 +47,11 @@ Module Module1
                     MSGProcessor.TextMsgToLog("<!--/data-->")
                     MSGProcessor.SpannedMsgToLog("CloseHelperApp( 'success' )")
                     MSGProcessor.SpannedMsgToLog("------------------------------")
-                    CCommon.ExitProcess(0)
+                    CCommon.ExitProcess(CCommon.iRetcode.irc_Ok)
                 Else
                     MSGProcessor.SpannedMsgToLog("CloseHelperApp( 'FAIL!' )")
                     MSGProcessor.SpannedMsgToLog("------------------------------")
-                    CCommon.ExitProcess(1)
+                    CCommon.ExitProcess(CCommon.iRetcode.irc_Error)
                 End If
             End If
         End If

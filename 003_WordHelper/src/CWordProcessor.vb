@@ -148,9 +148,8 @@ Friend Class CWordProcessor
                 WordApp.Visible = False
                 WordApp.DisplayAlerts = wdAlertsNone
 
-                ' 0 is msoFeatureInstallNone, so a missing Word feature is not installed on
-                ' demand.
-                WordApp.FeatureInstall = 0
+                ' A missing Word feature is not installed on demand.
+                WordApp.FeatureInstall = msoFeatureInstallNone
 
                 ' Remove document from recent files list
                 WordApp.DisplayRecentFiles = False
@@ -159,7 +158,7 @@ Friend Class CWordProcessor
                 WordApp.DisplayDocumentInformationPanel = False
 
                 ' Disable MS Word macses
-                WordApp.AutomationSecurity = 3
+                WordApp.AutomationSecurity = msoAutomationSecurityForceDisable
 
                 ' Disable update fields and links feature at document print
                 With WordApp.Options
