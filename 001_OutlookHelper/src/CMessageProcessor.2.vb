@@ -104,7 +104,7 @@ Partial Class CMessageProcessor
     Public Function ProcessMSGFile() As Boolean
         Dim oMessage As Object
         Dim oOutlook As Object
-        Dim sFileProcessingResult As String
+        Dim sWorkingMSGCopy As String
         Dim bOperationResult As Boolean = False
 
         SpannedMsgToLog("ProcessMSGFile(): Attempt to process document file '" & m_sMSGFile & "'.")
@@ -115,12 +115,12 @@ Partial Class CMessageProcessor
         End If
 
         ' get document file we will process
-        sFileProcessingResult = GetProcessableDocumentFile(m_sMSGFile, "OutlookHelper")
+        sWorkingMSGCopy = GetProcessableDocumentFile(m_sMSGFile, "OutlookHelper")
 
         ' Test legacy file access problems. 
-        If Not CanReadTheFile(sFileProcessingResult) Then
-            SpannedMsgToLog("ProcessMSGFile(): Unable to read from file '" & sFileProcessingResult & "'.")
-            RemoveFile(sFileProcessingResult)
+        If Not CanReadTheFile(sWorkingMSGCopy) Then
+            SpannedMsgToLog("ProcessMSGFile(): Unable to read from file '" & sWorkingMSGCopy & "'.")
+            RemoveFile(sWorkingMSGCopy)
             Return False
         End If
 
@@ -130,28 +130,28 @@ Partial Class CMessageProcessor
             oOutlook = GetCOMServerObject(sOutlookServerName, AddressOf OutlookQuit)
         Catch ex As Exception
             SpannedMsgToLog("ProcessMSGFile(): 'Outlook.Application' instance creation failed! Exception message: '" & ex.Message & "'.")
-            RemoveFile(sFileProcessingResult)
+            RemoveFile(sWorkingMSGCopy)
             Return False
         End Try
 
         ' actual attempt to access document
         Try
-            SpannedMsgToLog("ProcessMSGFile(): Attempt to open file '" & sFileProcessingResult & "'.")
+            SpannedMsgToLog("ProcessMSGFile(): Attempt to open file '" & sWorkingMSGCopy & "'.")
 
             ' Takes the major version before the first '.' or ','. For example, "14.0.0.7015"
             ' gives 14, so OpenSharedItem is used from 12 on and CreateItemFromTemplate before
             ' that. A version string with neither separator makes Substring throw, which is logged
             ' as a load failure.
             If Convert.ToInt32(oOutlook.Version.Substring(0, oOutlook.Version.IndexOfAny(New Char() {"."c, ","c}))) >= 12 Then
-                oMessage = oOutlook.Session.OpenSharedItem(sFileProcessingResult)
+                oMessage = oOutlook.Session.OpenSharedItem(sWorkingMSGCopy)
             Else
-                oMessage = oOutlook.CreateItemFromTemplate(sFileProcessingResult)
+                oMessage = oOutlook.CreateItemFromTemplate(sWorkingMSGCopy)
             End If
 
         Catch ex As Exception
-            SpannedMsgToLog("ProcessMSGFile(): '" & sFileProcessingResult & "' file loading failed! Exception message: '" & ex.Message & "'.")
+            SpannedMsgToLog("ProcessMSGFile(): '" & sWorkingMSGCopy & "' file loading failed! Exception message: '" & ex.Message & "'.")
             ReleaseCOMServerObject()
-            RemoveFile(sFileProcessingResult)
+            RemoveFile(sWorkingMSGCopy)
             Return False
         End Try
 
@@ -159,7 +159,7 @@ Partial Class CMessageProcessor
         Try
             ' Only a loaded message is unpacked; otherwise the result stays False.
             If oMessage IsNot Nothing Then
-                SpannedMsgToLog("ProcessMSGFile(): Document is loaded: '" & sFileProcessingResult & "'.")
+                SpannedMsgToLog("ProcessMSGFile(): Document is loaded: '" & sWorkingMSGCopy & "'.")
 
                 bOperationResult = UnpackMessageFile(oMessage)
             End If
@@ -180,7 +180,7 @@ Partial Class CMessageProcessor
 
         ' close application instance
         ReleaseCOMServerObject()
-        RemoveFile(sFileProcessingResult)
+        RemoveFile(sWorkingMSGCopy)
 
         Return bOperationResult
     End Function
@@ -194,14 +194,14 @@ Partial Class CMessageProcessor
         If Not CreateFolder(m_sOutFolder) Then
             SpannedMsgToLog("UnpackMessageFile() failed! Unable to create output folder '" & m_sOutFolder & "'!")
         End If
-        Dim msgFile As String
+        Dim sDocFile As String
         Try
-            msgFile = CreateUniqueFileName(Path.Combine(m_sOutFolder, GetFileName(m_sMSGFile) + ".doc"))
-            MailItem.SaveAs(msgFile, olDoc)
-            m_saOutFilesList.Add(msgFile)
+            sDocFile = CreateUniqueFileName(Path.Combine(m_sOutFolder, GetFileName(m_sMSGFile) + ".doc"))
+            MailItem.SaveAs(sDocFile, olDoc)
+            m_saOutFilesList.Add(sDocFile)
             If (m_bSplitAttachment) Then
                 Dim Attachment As Object
-                Dim oRes As String
+                Dim sAttachmentFile As String
                 Dim sAttachmentName As String
                 For Each Attachment In MailItem.Attachments
                     ' A missing file name becomes empty, and each invalid file-name character
@@ -210,10 +210,10 @@ Partial Class CMessageProcessor
                     For Each ch As Char In Path.GetInvalidFileNameChars()
                         sAttachmentName = sAttachmentName.Replace(ch, "_"c)
                     Next
-                    oRes = CreateUniqueFileName(Path.Combine(m_sOutFolder, sAttachmentName))
-                    SpannedMsgToLog("UnpackMessageFile(): Attempt to save attached document as: '" & oRes & "'.")
-                    Attachment.SaveAsFile(oRes)
-                    m_saOutFilesList.Add(oRes)
+                    sAttachmentFile = CreateUniqueFileName(Path.Combine(m_sOutFolder, sAttachmentName))
+                    SpannedMsgToLog("UnpackMessageFile(): Attempt to save attached document as: '" & sAttachmentFile & "'.")
+                    Attachment.SaveAsFile(sAttachmentFile)
+                    m_saOutFilesList.Add(sAttachmentFile)
                 Next
             End If
             Return True
@@ -251,27 +251,27 @@ Partial Class CMessageProcessor
             Dim oInbox As Object
             oInbox = oOutlook.Session.GetDefaultFolder(olFolderInbox)
 
-            Dim s As String
+            Dim sMSGFile As String
             Dim sSubject As String
             For Each msg As Object In oInbox.Items
                 sSubject = If(CStr(msg.Subject), "")
                 For Each ch As Char In Path.GetInvalidFileNameChars()
                     sSubject = sSubject.Replace(ch, "_"c)
                 Next
-                s = CreateUniqueFileName(Path.Combine(m_sOutFolder, sSubject + ".msg"))
+                sMSGFile = CreateUniqueFileName(Path.Combine(m_sOutFolder, sSubject + ".msg"))
                 If (m_bUnreadOnly) Then
                     If msg.UnRead() Then
-                        SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & s & "'")
-                        msg.SaveAs(s, olMSG)
-                        SpannedMsgToLog("DownloadMSGFiles(): File '" & s & "' is created.")
-                        m_saOutFilesList.Add(s)
+                        SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & sMSGFile & "'")
+                        msg.SaveAs(sMSGFile, olMSG)
+                        SpannedMsgToLog("DownloadMSGFiles(): File '" & sMSGFile & "' is created.")
+                        m_saOutFilesList.Add(sMSGFile)
                         DownloadMSGFilesResult = True
                     End If
                 Else
-                    SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & s & "'")
-                    msg.SaveAs(s, olMSG)
-                    SpannedMsgToLog("DownloadMSGFiles(): File '" & s & "' is created.")
-                    m_saOutFilesList.Add(s)
+                    SpannedMsgToLog("DownloadMSGFiles(): Attempt to create file '" & sMSGFile & "'")
+                    msg.SaveAs(sMSGFile, olMSG)
+                    SpannedMsgToLog("DownloadMSGFiles(): File '" & sMSGFile & "' is created.")
+                    m_saOutFilesList.Add(sMSGFile)
                     DownloadMSGFilesResult = True
                 End If
                 ' Every item is closed without saving and, if a COM object, released, whether or not it

@@ -2,7 +2,7 @@ Module Module1
 
     Sub Main()
         Dim MSGProcessor As New CMessageProcessor()
-        Dim sFileProcessingResult As String
+        Dim sOutFile As String
 
         If MSGProcessor.MSGHelperLoadCMD() Then
             If (MSGProcessor.m_sHelperAction = "unpack") Then
@@ -14,8 +14,8 @@ Module Module1
                     MSGProcessor.TextMsgToLog("FilesCount=" & MSGProcessor.m_saOutFilesList.Count)
 
                     Dim index As Integer = 1
-                    For Each sFileProcessingResult In MSGProcessor.m_saOutFilesList
-                        MSGProcessor.TextMsgToLog("f" & index & "=""" & sFileProcessingResult & """")
+                    For Each sOutFile In MSGProcessor.m_saOutFilesList
+                        MSGProcessor.TextMsgToLog("f" & index & "=""" & sOutFile & """")
                         index = index + 1
                     Next
 
@@ -39,8 +39,8 @@ Module Module1
                     MSGProcessor.TextMsgToLog("FilesCount=" & MSGProcessor.m_saOutFilesList.Count)
 
                     Dim index As Integer = 1
-                    For Each sFileProcessingResult In MSGProcessor.m_saOutFilesList
-                        MSGProcessor.TextMsgToLog("f" & index & "=""" & sFileProcessingResult & """")
+                    For Each sOutFile In MSGProcessor.m_saOutFilesList
+                        MSGProcessor.TextMsgToLog("f" & index & "=""" & sOutFile & """")
                         index = index + 1
                     Next
 
