@@ -46,10 +46,7 @@ Class CFileTools
     ' public function to check exists file
 
     Function IsFileExists(ByRef sSrcPath As String) As Boolean
-        Dim b As Boolean
-        b = System.IO.File.Exists(sSrcPath)
-
-        Return b
+        Return System.IO.File.Exists(sSrcPath)
     End Function
 
 

@@ -64,17 +64,14 @@ Friend Class CPrinterInfo
     ''' </summary>
     Private Function GetPrinterInfo(ByRef sPrinterName As String) As PRINTER_INFO_2
         Dim PrinterInfo2 As New PRINTER_INFO_2
-        Dim TempString As String
         Dim BytesNeeded As Int32
         Dim PrinterHandle As IntPtr
         Dim ReturnValue As Int32
         Dim BufferPointer As IntPtr
 
-        TempString = sPrinterName
-
         BytesNeeded = 0
         PrinterHandle = IntPtr.Zero
-        ReturnValue = OpenPrinter(TempString, PrinterHandle, IntPtr.Zero)
+        ReturnValue = OpenPrinter(sPrinterName, PrinterHandle, IntPtr.Zero)
         If ReturnValue = 0 Then
             Throw New System.ComponentModel.Win32Exception(Marshal.GetLastWin32Error())
         End If
@@ -93,7 +90,7 @@ Friend Class CPrinterInfo
         Else
             ' The string fields point into BufferPointer; PtrToStructure copies them into
             ' managed strings, so the buffer can be freed afterwards.
-            PrinterInfo2 = CType(Marshal.PtrToStructure(CType(BufferPointer, System.IntPtr), GetType(PRINTER_INFO_2)), PRINTER_INFO_2)
+            PrinterInfo2 = CType(Marshal.PtrToStructure(BufferPointer, GetType(PRINTER_INFO_2)), PRINTER_INFO_2)
             Marshal.FreeHGlobal(BufferPointer)
         End If
         ClosePrinter(PrinterHandle)
